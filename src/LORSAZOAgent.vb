@@ -292,7 +292,7 @@ Public Class LORSAZOAgent
                 Return True
             Else
                 AddLog(CurrentUser.RetInfo.RetNo & ": " & CurrentUser.RetInfo.RetMessage, "CORE")
-                Return True
+                Return False
             End If
         Catch ex As Exception
             AddLog("Login failed: " & ex.Message, 1)
