@@ -119,9 +119,9 @@ Public Class StandInService
     End Sub
 
     Public Function EmailSettingRow(EmailSettingId As Integer) As EmailSetting Implements ISCOBALService.EmailSettingRow
-        Dim row = Rows("EmailSetting", Function(r) r("EmailSettingId") = EmailSettingId).FirstOrDefault()
-        Take(String.Format("EmailSettingRow {0}: {1}", EmailSettingId, If(row Is Nothing, "none", "found")))
-        Return If(row Is Nothing, Nothing, Load(Of EmailSetting)(row))
+        Dim setting = List(Of EmailSetting)("EmailSetting", Function(r) r("EmailSettingId") = EmailSettingId).FirstOrDefault()
+        Take(String.Format("EmailSettingRow {0}: {1}", EmailSettingId, If(setting Is Nothing, "none", "found")))
+        Return setting
     End Function
 
     ''' <summary>QueuedEmail rows keep the stand-in's own bookkeeping: EmailSettingId, Tries and Sent.</summary>

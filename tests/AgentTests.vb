@@ -20,6 +20,13 @@ Public Class AgentTests
         Return row
     End Function
 
+    ''' <summary>Logs in and loads the jobs as OnStart does, then runs one timer tick.</summary>
+    Private Shared Sub Tick(ByVal run As AgentRun)
+        run.Run("Login")
+        run.Run("GetJobsList")
+        run.Run("OnTimer", Nothing, Nothing)
+    End Sub
+
     <Fact>
     Public Sub StartLogsInAndQueuesEnabledJobs()
         ' NextRun lies far ahead, so the started timer never runs these jobs.
@@ -36,9 +43,7 @@ Public Class AgentTests
     Public Sub TickRunsDueJobAndSavesItsNextRun()
         Using run As New AgentRun(Job(1, True, 1, Now.AddMinutes(-1)))
             Dim before As Date = Now.AddSeconds(-1)
-            run.Run("Login")
-            run.Run("GetJobsList")
-            run.Run("OnTimer", Nothing, Nothing)
+            Tick(run)
             Dim row As DataRow = Saved(run, 0)
             Assert.InRange(CDate(row("LastSuccessfullRun")), before, Now)
             Assert.Equal(CDate(row("LastSuccessfullRun")).AddMinutes(30), CDate(row("NextRun")))
@@ -50,9 +55,7 @@ Public Class AgentTests
     Public Sub TickSkipsJobsNotDueNotEnabledOrRunning()
         Dim past As Date = Now.AddMinutes(-1)
         Using run As New AgentRun(Job(1, True, 1, Now.AddHours(1)) & Job(2, True, 0, past) & Job(3, True, 1, past, True) & Job(4, True, 1, past))
-            run.Run("Login")
-            run.Run("GetJobsList")
-            run.Run("OnTimer", Nothing, Nothing)
+            Tick(run)
             Assert.Equal({False, False, False, True}, Jobs(run).Select(Function(j) j.StartRun > Date.MinValue))
             Saved(run, 3)
         End Using
