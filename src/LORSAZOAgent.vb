@@ -12,6 +12,7 @@ Public Class LORSAZOAgent
     'Required by the Component Designer
     Private components As System.ComponentModel.IContainer
     Private Jobs As List(Of Job)
+    Private LogLock As New Object
     ''' <summary>
     ''' Removing the exe name leaves the folder with its trailing separator. Settings.xml and the
     ''' log file are resolved from it, which works only while the file is named exactly
@@ -432,7 +433,10 @@ Public Class LORSAZOAgent
     Public Sub AddLog(ByVal Msg As String, Optional JobName As String = "CORE")
         ' Each entry is one line: "dd-MMM-yyyy hh:mm:ss tt | JobName | message".
         Dim s As String = String.Format("{0} | {1} | {2}{3}", Format(Now, "dd-MMM-yyyy hh:mm:ss tt"), JobName, Msg, vbCrLf)
-        System.IO.File.AppendAllText(AppPath & "LORSAZOAgentLog.txt", s)
+        ' Jobs run on separate worker threads, so writes are taken one at a time.
+        SyncLock LogLock
+            System.IO.File.AppendAllText(AppPath & "LORSAZOAgentLog.txt", s)
+        End SyncLock
     End Sub
     Public Sub MigratePunches()
         Try

@@ -1,4 +1,6 @@
 Imports System.IO
+Imports System.ServiceModel
+Imports LORSAZO.SAgent.WCFReference
 Imports Xunit
 
 Public Class ServerJobTests
@@ -26,6 +28,20 @@ Public Class ServerJobTests
             run.Store.Tables.Remove("Punch")
             run.RunJob("PunchMigration")
             Assert.Contains("| MigratePunches | Could not retrieve punches from database: no Punch table in " & run.Folder, run.Log())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ProviderDisposeClosesItsChannelAndRestoresTheContext()
+        Using run As New AgentRun("")
+            Assert.True(run.Run("Login"))
+            Dim before As OperationContext = OperationContext.Current
+            Dim wcf As New WCFServiceProvider
+            Dim channel As ICommunicationObject = wcf.channel
+            wcf.channel.DBBackup()
+            wcf.Dispose()
+            Assert.Equal(CommunicationState.Closed, channel.State)
+            Assert.Same(before, OperationContext.Current)
         End Using
     End Sub
 End Class

@@ -60,6 +60,16 @@ Public Class WCFServiceProvider
         ' disposedValue makes repeated Dispose calls do nothing.
         If Not Me.disposedValue Then
             If disposing Then
+                ' The scope is disposed first, on the thread that made it, to restore the previous
+                ' context. A faulted channel cannot close, so it is aborted instead.
+                scope.Dispose()
+                Try
+                    CType(channel, IClientChannel).Close()
+                    factory.Close()
+                Catch ex As Exception
+                    CType(channel, IClientChannel).Abort()
+                    factory.Abort()
+                End Try
                 binding = Nothing
                 address = Nothing
                 factory = Nothing
