@@ -44,8 +44,8 @@ Public Class WCFServiceProvider
     Private Sub AddWCFHeadertoChannel(channel As IClientChannel)
         'Add the headers each time the channel is created
         scope = New OperationContextScope(channel)
-        Dim XClientSecretHash = MessageHeader.CreateHeader("ClientAppCode", "", ClientAppCode)
-        OperationContext.Current.OutgoingMessageHeaders.Add(XClientSecretHash)
+        Dim xClientAppCode = MessageHeader.CreateHeader("ClientAppCode", "", ClientAppCode)
+        OperationContext.Current.OutgoingMessageHeaders.Add(xClientAppCode)
         ' The TicketNo header is sent only after Login has stored a user with a session.
         If IsNothing(CurrentUser) = False AndAlso CurrentUser.SessionId <> -1 Then
             Dim xTicketNo = MessageHeader.CreateHeader("TicketNo", "", CurrentUser.TicketNo)
