@@ -38,7 +38,7 @@ Public Class WCFServiceProvider
     ''' <summary>
     ''' This returns True only when there are no SSL policy errors.
     ''' </summary>
-    Public Function AcceptAllCertifications(sender As Object, certification As X509Certificate, chain As X509Chain, sslPolicyErrors As SslPolicyErrors) As Boolean
+    Public Function ValidateServerCertificate(sender As Object, certificate As X509Certificate, chain As X509Chain, sslPolicyErrors As SslPolicyErrors) As Boolean
         Return sslPolicyErrors = SslPolicyErrors.None
     End Function
     Private Sub AddWCFHeadertoChannel(channel As IClientChannel)
