@@ -451,7 +451,7 @@ Public Class LORSAZOAgent
                 Case -1
                     AddLog(String.Format("Could not retrieve punches from database: {0}", mes), "MigratePunches")
                 Case 0
-                    AddLog(String.Format("Could not find any new punches!"), "MigratePunches")
+                    AddLog("Could not find any new punches!", "MigratePunches")
                 Case Else
                     AddLog(String.Format("{0} Punch(s) migrated successfully", res), "MigratePunches")
             End Select
